@@ -9,6 +9,7 @@ Public Class index
 
     'This call is required by the Web Form Designer.
     <System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()
+        Dim configurationAppSettings As System.Configuration.AppSettingsReader = New System.Configuration.AppSettingsReader
         Me.db = New System.Data.SqlClient.SqlConnection()
         Me.objCom = New System.Data.SqlClient.SqlCommand()
         Me.comNam = New System.Data.SqlClient.SqlCommand()
@@ -16,8 +17,7 @@ Public Class index
         '
         'db
         '
-        Me.db.ConnectionString = "workstation id=devhost.example;packet size=4096;user id=sa;data source=""devhost.ex" & _
-        "ample\VSDOTNET"";persist security info=False;initial catalog=master"
+        Me.db.ConnectionString = CType(configurationAppSettings.GetValue("db.ConnectionString", GetType(System.String)), String)
         '
         'objCom
         '

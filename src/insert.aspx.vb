@@ -17,6 +17,7 @@ Public Class insert
     '呼び出し時 InitializeComponent() に対して必要なメソッドです。
     'コード エディタを使って変更しないでください。
     <System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()
+        Dim configurationAppSettings As System.Configuration.AppSettingsReader = New System.Configuration.AppSettingsReader
         Me.db = New System.Data.SqlClient.SqlConnection
         Me.com = New System.Data.SqlClient.SqlCommand
         Me.objAdp1 = New System.Data.SqlClient.SqlDataAdapter
@@ -44,8 +45,7 @@ Public Class insert
         '
         'db
         '
-        Me.db.ConnectionString = "workstation id=devhost.example;packet size=4096;user id=sa;data source=""devhost.example" & _
-        "\vsdotnet"";persist security info=False;initial catalog=master"
+        Me.db.ConnectionString = CType(configurationAppSettings.GetValue("db.ConnectionString", GetType(System.String)), String)
         '
         'com
         '
@@ -85,8 +85,7 @@ Public Class insert
         '
         'SqlConnection2
         '
-        Me.SqlConnection2.ConnectionString = "workstation id=devhost.example;packet size=4096;user id=sa;data source=""devhost.example" & _
-        "\VSDOTNET"";persist security info=False;initial catalog=master"
+        Me.SqlConnection2.ConnectionString = CType(configurationAppSettings.GetValue("SqlConnection2.ConnectionString", GetType(System.String)), String)
         '
         'SqlInsertCommand1
         '
@@ -136,8 +135,7 @@ Public Class insert
         '
         'db2
         '
-        Me.db2.ConnectionString = "workstation id=devhost.example;packet size=4096;user id=sa;data source=""devhost.example" & _
-        "\vsdotnet"";persist security info=False;initial catalog=master"
+        Me.db2.ConnectionString = CType(configurationAppSettings.GetValue("db2.ConnectionString", GetType(System.String)), String)
         '
         'objAdp2
         '
