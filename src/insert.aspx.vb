@@ -309,7 +309,7 @@ Public Class insert
             End If
         Next
 
-        Dim doSendMail As New Sendmail("smtp.nifty.ne.jp")
+        Dim doSendMail As New Sendmail(New System.Configuration.AppSettingsReader().GetValue("Sendmail.Server", GetType(System.String)))
 
         doSendMail.SendMail(sendTo, "scheduler@mail.example", "スケジュール管理システム", txtTitle.Text, txtMem.Text)
 

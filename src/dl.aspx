@@ -1,0 +1,1 @@
+<%@ Page Language="vb" AutoEventWireup="false" Codebehind="dl.aspx.vb" Inherits="beginAspnet.dl" %>
