@@ -109,8 +109,9 @@ Public Class DayTests
         Dim mail = MailLog().Substring(before)
         Dim sentTo = Regex.Match(mail, "b'To: (.*)'").Groups(1).Value.Split(", ")
         Assert.Equal({first & "@mail.example", second & "@mail.example"}.Order(), sentTo.Order())
-        Assert.Contains("From: ""=?utf-8?Q?", mail)
-        Assert.Equal("お知らせの予定", Uri.UnescapeDataString(Regex.Match(mail, "Subject: =\?utf-8\?Q\?(.*?)\?=").Groups(1).Value.Replace("=", "%")))
+        Assert.Contains("?="" <scheduler@mail.example>'", mail)
+        Dim words = Regex.Matches(mail, "=\?utf-8\?Q\?(.*?)\?=").Select(Function(m) Uri.UnescapeDataString(m.Groups(1).Value.Replace("=", "%")))
+        Assert.Equal({"スケジュール管理システム", "お知らせの予定"}, words)
         Assert.Equal("会議室Aで", Encoding.UTF8.GetString(Convert.FromBase64String(Regex.Match(mail, "b''\n((?:b'.*'\n)+)-").Groups(1).Value.Replace("b'", "").Replace("'", "").Replace(vbLf, ""))))
 
         before = MailLog().Length
@@ -122,8 +123,9 @@ Public Class DayTests
     <Fact>
     Public Sub DayList_SortsByAHeader_TogglingTheOrder_AndPages()
         Dim uid = NewUser(), day = NewDay()
-        For Each title In {"い", "う", "あ", "え", "お", "か"}
-            AddSchedule(uid, title, day, "1" & title.Length & ":0" & "いうあえおか".IndexOf(title))
+        Dim titles = {"い", "う", "あ", "え", "お", "か"}
+        For i = 0 To titles.Length - 1
+            AddSchedule(uid, titles(i), day, "10:0" & i)
         Next
         Dim page = LogIn(uid).Open("insert.aspx?day=" & day.ToString("yyyy/MM/dd"))
         Assert.Matches("<td>い</td>.*<td>う</td>.*<td>あ</td>.*<td>え</td>.*<td>お</td>", page.Html.Replace(vbLf, ""))
