@@ -90,7 +90,7 @@ Public Class index
         Dim objRdr As SqlDataReader = objCom.ExecuteReader
         While objRdr.Read
             Dim objText As New System.Web.UI.LiteralControl
-            objText.Text = "<br />" & objRdr.GetString(6) & "&nbsp;" & objRdr.GetString(2)
+            objText.Text = "<br />" & Server.HtmlEncode(objRdr.GetString(6)) & "&nbsp;" & Server.HtmlEncode(objRdr.GetString(2))
             e.Cell.Controls.Add(objText)
         End While
         objRdr.Close()
@@ -100,7 +100,7 @@ Public Class index
         '■参照リスト表示
 
         'セッション(Session.Contents("ref"))内のユーザーリストを分割し配列へ
-        Dim tmp1 As String = Session.Contents("ref")
+        Dim tmp1 As String = Session.Contents("ref") & ""
         Dim refno() As String = tmp1.Split(",")
 
         Dim i As Integer
@@ -114,9 +114,9 @@ Public Class index
                 Dim tmp2 As String = objRefRdr.GetString(3)
 
                 If tmp2 = "公開" Then
-                    myLabel.Text = "<br />[" & objRefRdr.GetString(1) & "]" & objRefRdr.GetString(6) & "&nbsp;" & objRefRdr.GetString(2)
+                    myLabel.Text = "<br />[" & objRefRdr.GetString(1) & "]" & Server.HtmlEncode(objRefRdr.GetString(6)) & "&nbsp;" & Server.HtmlEncode(objRefRdr.GetString(2))
                 ElseIf tmp2 = "時間のみ公開" Then
-                    myLabel.Text = "<br />[" & objRefRdr.GetString(1) & "]" & objRefRdr.GetString(6)
+                    myLabel.Text = "<br />[" & objRefRdr.GetString(1) & "]" & Server.HtmlEncode(objRefRdr.GetString(6))
                 End If
                 myLabel.ForeColor = Color.Red
 

@@ -196,17 +196,19 @@ Public Class insert
         '
         'comDelete
         '
-        Me.comDelete.CommandText = "DELETE FROM schedule_master WHERE (sid = @sid)"
+        Me.comDelete.CommandText = "DELETE FROM schedule_master WHERE (sid = @sid) AND (uid = @uid)"
         Me.comDelete.Connection = Me.db
         Me.comDelete.Parameters.Add(New System.Data.SqlClient.SqlParameter("@sid", System.Data.SqlDbType.Int, 4, System.Data.ParameterDirection.Input, False, CType(0, Byte), CType(0, Byte), "sid", System.Data.DataRowVersion.Original, Nothing))
+        Me.comDelete.Parameters.Add(New System.Data.SqlClient.SqlParameter("@uid", System.Data.SqlDbType.VarChar, 10, "uid"))
         '
         'comUpdate
         '
-        Me.comUpdate.CommandText = "UPDATE schedule_master SET title = @title, memo = @memo WHERE (sid = @sid)"
+        Me.comUpdate.CommandText = "UPDATE schedule_master SET title = @title, memo = @memo WHERE (sid = @sid) AND (uid = @uid)"
         Me.comUpdate.Connection = Me.db
         Me.comUpdate.Parameters.Add(New System.Data.SqlClient.SqlParameter("@title", System.Data.SqlDbType.VarChar, 255, "title"))
         Me.comUpdate.Parameters.Add(New System.Data.SqlClient.SqlParameter("@memo", System.Data.SqlDbType.VarChar, 255, "memo"))
         Me.comUpdate.Parameters.Add(New System.Data.SqlClient.SqlParameter("@sid", System.Data.SqlDbType.Int, 4, System.Data.ParameterDirection.Input, False, CType(0, Byte), CType(0, Byte), "sid", System.Data.DataRowVersion.Original, Nothing))
+        Me.comUpdate.Parameters.Add(New System.Data.SqlClient.SqlParameter("@uid", System.Data.SqlDbType.VarChar, 10, "uid"))
         '
         'adpUser
         '
@@ -294,12 +296,18 @@ Public Class insert
             Me.DataBind()
             BindData()
 
+        ElseIf Not IsDBNull(ViewState("strSrt")) And ViewState("strSrt") <> "" Then
+            '並べ替えの列と向きを引き継ぐ
+            strSrt = ViewState("strSrt")
+            strOrd = ViewState(strSrt)
         End If
 
 
     End Sub
 
     Private Sub btnSbm_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSbm.Click
+        If Not Page.IsValid Then Exit Sub
+
         Dim sendTo As String = ""
         Dim i As Integer
 
@@ -308,10 +316,6 @@ Public Class insert
                 sendTo = sendTo & chkUsr.Items(i).Value & ";"
             End If
         Next
-
-        Dim doSendMail As New Sendmail(New System.Configuration.AppSettingsReader().GetValue("Sendmail.Server", GetType(System.String)))
-
-        doSendMail.SendMail(sendTo, "scheduler@mail.example", "スケジュール管理システム", txtTitle.Text, txtMem.Text)
 
         db.Open()
 
@@ -332,6 +336,10 @@ Public Class insert
         com.ExecuteNonQuery()
 
         db.Close()
+
+        Dim doSendMail As New Sendmail(New System.Configuration.AppSettingsReader().GetValue("Sendmail.Server", GetType(System.String)))
+
+        doSendMail.SendMail(sendTo, "scheduler@mail.example", "スケジュール管理システム", txtTitle.Text, txtMem.Text)
 
         BindData()
 
@@ -362,7 +370,7 @@ Public Class insert
 
         Dim doBindData As DataView
 
-        objAdp1.SelectCommand.Parameters("@sdate").Value = Request.QueryString("day")
+        objAdp1.SelectCommand.Parameters("@sdate").Value = IIf(Request.QueryString("day") <> "", Request.QueryString("day"), FormatDateTime(Now, DateFormat.ShortDate))
         objAdp1.Fill(ds1.schedule_master)
 
         doBindData = New DataView(ds1.Tables("schedule_master"))
@@ -416,6 +424,15 @@ Public Class insert
 
             Next
 
+        ElseIf e.Item.ItemType = ListItemType.Item Or e.Item.ItemType = ListItemType.AlternatingItem Or e.Item.ItemType = ListItemType.SelectedItem Then
+
+            '登録された文字列を文字のまま表示
+            Dim c As TableCell
+
+            For Each c In e.Item.Cells
+                If Not c.HasControls() And c.Text <> "&nbsp;" Then c.Text = Server.HtmlEncode(c.Text)
+            Next
+
         End If
 
     End Sub
@@ -423,6 +440,7 @@ Public Class insert
     Private Sub objDg_DeleteCommand(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridCommandEventArgs) Handles objDg.DeleteCommand
 
         comDelete.Parameters("@sid").Value = CStr(objDg.DataKeys.Item(e.Item.ItemIndex))
+        comDelete.Parameters("@uid").Value = User.Identity.Name
 
         db.Open()
 
@@ -458,6 +476,7 @@ Public Class insert
     Private Sub objDg_UpdateCommand(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridCommandEventArgs) Handles objDg.UpdateCommand
 
         comUpdate.Parameters("@sid").Value = CStr(objDg.DataKeys.Item(e.Item.ItemIndex))
+        comUpdate.Parameters("@uid").Value = User.Identity.Name
         comUpdate.Parameters("@title").Value = CType(e.Item.Cells(0).Controls(0), TextBox).Text
         comUpdate.Parameters("@memo").Value = CType(e.Item.Cells(3).Controls(0), TextBox).Text
 

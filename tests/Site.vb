@@ -48,7 +48,8 @@ End Module
 ' Requests the pages as a browser does: cookies kept, forms posted with their current values
 Public Class Browser
 
-    ReadOnly client As New HttpClient(New HttpClientHandler With {.CookieContainer = New CookieContainer}) With {.BaseAddress = New Uri(Environment.GetEnvironmentVariable("SITE"))}
+    Public ReadOnly Cookies As New CookieContainer
+    ReadOnly client As New HttpClient(New HttpClientHandler With {.CookieContainer = Cookies}) With {.BaseAddress = New Uri(Environment.GetEnvironmentVariable("SITE"))}
     Public Html As String
     Public Url As Uri
 

@@ -28,19 +28,23 @@ Public Class CalendarTests
         Dim other = NewUser(), stranger = NewUser()
         Dim uid = NewUser(other & "," & stranger)
         Dim outsider = NewUser()
-        AddSchedule(uid, "自分の予定", FirstDay, "9:00")
-        AddSchedule(other, "公開の予定", FirstDay, "10:00", "公開")
+        AddSchedule(uid, "自分の予定 <準備>", FirstDay, "9:00")
+        AddSchedule(other, "公開の予定 <会議室A>", FirstDay, "10:00", "公開")
         AddSchedule(other, "時間だけの予定", FirstDay, "11:00", "時間のみ公開")
         AddSchedule(stranger, "非公開の予定", FirstDay, "12:00", "非公開")
         AddSchedule(outsider, "参照外の予定", FirstDay, "13:00")
 
         Dim html = LogIn(uid).Html
-        Assert.Contains("<br />9:00&nbsp;自分の予定", html)
-        Assert.Contains("<span style=""color:Red;""><br />[" & other & "]10:00&nbsp;公開の予定</span>", html)
+        Assert.Contains("<br />9:00&nbsp;自分の予定 &lt;準備&gt;", html)
+        Assert.Contains("<span style=""color:Red;""><br />[" & other & "]10:00&nbsp;公開の予定 &lt;会議室A&gt;</span>", html)
         Assert.Contains("<br />[" & other & "]11:00</span>", html)
         Assert.DoesNotContain("時間だけの予定", html)
         Assert.DoesNotContain("非公開の予定", html)
         Assert.DoesNotContain("参照外の予定", html)
+
+        Dim page = LogIn(uid)
+        page.Cookies.GetCookies(page.Url)("ASP.NET_SessionId").Expired = True
+        Assert.Contains("<br />9:00&nbsp;自分の予定 &lt;準備&gt;", page.Open("index.aspx").Html)
     End Sub
 
     <Fact>
@@ -74,12 +78,15 @@ Public Class DayTests
     Public Sub PickingADay_OpensItsList_WithTheDatePicker()
         Dim uid = NewUser()
         Dim day = FirstDay.AddDays(1)
-        AddSchedule(uid, "選んだ日の予定", day, "")
+        AddSchedule(uid, "選んだ日の予定 <会議室B>", day, "")
         Dim page = LogIn(uid).Post("__EVENTTARGET", "objCal", "__EVENTARGUMENT", (day - New Date(2000, 1, 1)).Days.ToString())
         Assert.Equal(day.ToString("yyyy/MM/dd"), page.Value("txtDat"))
-        Assert.Contains("<td>選んだ日の予定</td>", page.Html)
+        Assert.Contains("<td>選んだ日の予定 &lt;会議室B&gt;</td>", page.Html)
         Assert.Matches("<img id=""imgCal"" onclick=""disp\(\)""", page.Html)
         Assert.Contains("function disp()", page.Html)
+
+        AddSchedule(uid, "今日の予定", Today, "")
+        Assert.Contains("<td>今日の予定</td>", page.Open("insert.aspx").Html)
     End Sub
 
     <Fact>
@@ -118,6 +125,10 @@ Public Class DayTests
         page.Post("txtTitle", "誰にも知らせない予定", box(first), Nothing, box(second), Nothing, "btnSbm", "登録")
         Assert.Contains("<td>誰にも知らせない予定</td>", page.Html)
         Assert.Equal(before, MailLog().Length)
+
+        page.Post("txtTitle", "", box(first), first & "@mail.example", "btnSbm", "登録")
+        Assert.Equal(before, MailLog().Length)
+        Assert.Equal(0L, CLng(Exec("SELECT COUNT(*) FROM schedule_master WHERE uid = @p0 AND title = ''", uid)))
     End Sub
 
     <Fact>
@@ -158,18 +169,24 @@ Public Class DayTests
 
     <Fact>
     Public Sub EditingARow_UpdateSavesTitleAndMemo_CancelLeavesThem()
-        Dim uid = NewUser(), day = NewDay()
+        Dim uid = NewUser(), other = NewUser(), day = NewDay()
         AddSchedule(uid, "元の題", day, "9:00", memo:="元のメモ")
-        Dim page = LogIn(uid).Open("insert.aspx?day=" & day.ToString("yyyy/MM/dd"))
-        Dim edit = Function() Regex.Matches(page.PressInRow("元の題", "編集").Html, "type=""text"" value=""[^""]*"" name=""(objDg[^""]*)""").Select(Function(m) m.Groups(1).Value).ToArray()
+        AddSchedule(other, "別人の題", day, "9:30")
+        Dim page = LogIn(uid).Open("insert.aspx?day=" & day.ToString("yyyy/MM/dd")).Click("タイトル")
+        Dim edit = Function(title As String) Regex.Matches(page.PressInRow(title, "編集").Html, "type=""text"" value=""[^""]*"" name=""(objDg[^""]*)""").Select(Function(m) m.Groups(1).Value).ToArray()
 
-        Dim boxes = edit()
+        Dim boxes = edit("元の題")
+        Assert.Contains("type=""text"" value=""元の題"" name=""" & boxes(0), page.Html)
         page.Post(boxes(0), "捨てる題", boxes(1), "捨てるメモ", page.ButtonName("キャンセル"), "キャンセル")
         Assert.Contains("<td>元の題</td><td>会議</td><td>9:00</td><td>元のメモ</td>", page.Html)
 
-        boxes = edit()
+        boxes = edit("元の題")
         page.Post(boxes(0), "新しい題", boxes(1), "新しいメモ", page.ButtonName("更新"), "更新")
         Assert.Contains("<td>新しい題</td><td>会議</td><td>9:00</td><td>新しいメモ</td>", page.Html)
+
+        boxes = edit("別人の題")
+        page.Post(boxes(0), "書き換えた題", boxes(1), "", page.ButtonName("更新"), "更新")
+        Assert.Equal("別人の題", CStr(Exec("SELECT title FROM schedule_master WHERE uid = @p0", other)))
     End Sub
 
     <Fact>
@@ -177,10 +194,15 @@ Public Class DayTests
         Dim uid = NewUser(), day = NewDay()
         AddSchedule(uid, "残す行", day, "9:00")
         AddSchedule(uid, "消す行", day, "10:00")
+        Dim other = NewUser()
+        AddSchedule(other, "他人の行", day, "11:00")
         Dim page = LogIn(uid).Open("insert.aspx?day=" & day.ToString("yyyy/MM/dd")).PressInRow("消す行", "削除")
         Assert.DoesNotContain("消す行", page.Html)
         Assert.Contains("<td>残す行</td>", page.Html)
         Assert.Equal(0L, CLng(Exec("SELECT COUNT(*) FROM schedule_master WHERE uid = @p0 AND title = '消す行'", uid)))
+
+        page.PressInRow("他人の行", "削除")
+        Assert.Equal(1L, CLng(Exec("SELECT COUNT(*) FROM schedule_master WHERE uid = @p0", other)))
     End Sub
 
 End Class
