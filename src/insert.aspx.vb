@@ -496,11 +496,6 @@ Public Class insert
 
         objDg.CurrentPageIndex = e.NewPageIndex
 
-        If Not IsDBNull(ViewState("strSrt")) And ViewState("strSrt") <> "" Then
-            strSrt = ViewState("strSrt")
-            strOrd = ViewState(strSrt)
-        End If
-
         BindData()
 
     End Sub
