@@ -95,8 +95,6 @@ Public Class index
         End While
         objRdr.Close()
 
-        '■■■■■ここから■■■■■
-
         '■参照リスト表示
 
         'セッション(Session.Contents("ref"))内のユーザーリストを分割し配列へ
@@ -124,7 +122,6 @@ Public Class index
             End While
             objRefRdr.Close()
         Next
-        '■■■■■ここまで■■■■■
 
         db.Close()
     End Sub
