@@ -98,22 +98,22 @@ Public Class index
         '■参照リスト表示
 
         'セッション(Session.Contents("ref"))内のユーザーリストを分割し配列へ
-        Dim tmp1 As String = Session.Contents("ref") & ""
-        Dim refno() As String = tmp1.Split(",")
+        Dim refList As String = Session.Contents("ref") & ""
+        Dim refUids() As String = refList.Split(",")
 
         Dim i As Integer
-        For i = 0 To refno.GetLength(0) - 1
+        For i = 0 To refUids.GetLength(0) - 1
             objRef.Parameters("@sdate").Value = FormatDateTime(e.Day.Date, DateFormat.ShortDate)
-            objRef.Parameters("@uid").Value = refno(i)
+            objRef.Parameters("@uid").Value = refUids(i)
             Dim objRefRdr As SqlDataReader = objRef.ExecuteReader
 
             While objRefRdr.Read
                 Dim myLabel As New Label
-                Dim tmp2 As String = objRefRdr.GetString(3)
+                Dim publicLevel As String = objRefRdr.GetString(3)
 
-                If tmp2 = "公開" Then
+                If publicLevel = "公開" Then
                     myLabel.Text = "<br />[" & objRefRdr.GetString(1) & "]" & Server.HtmlEncode(objRefRdr.GetString(6)) & "&nbsp;" & Server.HtmlEncode(objRefRdr.GetString(2))
-                ElseIf tmp2 = "時間のみ公開" Then
+                ElseIf publicLevel = "時間のみ公開" Then
                     myLabel.Text = "<br />[" & objRefRdr.GetString(1) & "]" & Server.HtmlEncode(objRefRdr.GetString(6))
                 End If
                 myLabel.ForeColor = Color.Red
