@@ -368,15 +368,15 @@ Public Class insert
 
     Private Sub BindData()
 
-        Dim doBindData As DataView
+        Dim objDv As DataView
 
         objAdp1.SelectCommand.Parameters("@sdate").Value = IIf(Request.QueryString("day") <> "", Request.QueryString("day"), FormatDateTime(Now, DateFormat.ShortDate))
         objAdp1.Fill(ds1.schedule_master)
 
-        doBindData = New DataView(ds1.Tables("schedule_master"))
-        doBindData.Sort = strSrt & " " & strOrd
+        objDv = New DataView(ds1.Tables("schedule_master"))
+        objDv.Sort = strSrt & " " & strOrd
 
-        objDg.DataSource = doBindData
+        objDg.DataSource = objDv
         objDg.DataBind()
 
     End Sub
@@ -458,10 +458,7 @@ Public Class insert
 
         BindData()
 
-        Dim i As DataGridItem
-
-        i = objDg.Items(e.Item.ItemIndex)
-        CType(i.Cells(5).Controls(0), Button).CausesValidation = False
+        CType(objDg.Items(e.Item.ItemIndex).Cells(5).Controls(0), Button).CausesValidation = False
 
     End Sub
 
