@@ -384,7 +384,7 @@ Public Class insert
     '一覧表示コントロールのメソッド
     Private Sub objDg_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles objDg.SelectedIndexChanged
 
-        comSelect.Parameters("@sid").Value = CStr(objDg.DataKeys.Item(objDg.SelectedItem.ItemIndex))
+        comSelect.Parameters("@sid").Value = objDg.DataKeys.Item(objDg.SelectedItem.ItemIndex)
         comSelect.Parameters("@uid").Value = User.Identity.Name
 
         db.Open()
@@ -439,7 +439,7 @@ Public Class insert
 
     Private Sub objDg_DeleteCommand(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridCommandEventArgs) Handles objDg.DeleteCommand
 
-        comDelete.Parameters("@sid").Value = CStr(objDg.DataKeys.Item(e.Item.ItemIndex))
+        comDelete.Parameters("@sid").Value = objDg.DataKeys.Item(e.Item.ItemIndex)
         comDelete.Parameters("@uid").Value = User.Identity.Name
 
         db.Open()
@@ -472,7 +472,7 @@ Public Class insert
 
     Private Sub objDg_UpdateCommand(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridCommandEventArgs) Handles objDg.UpdateCommand
 
-        comUpdate.Parameters("@sid").Value = CStr(objDg.DataKeys.Item(e.Item.ItemIndex))
+        comUpdate.Parameters("@sid").Value = objDg.DataKeys.Item(e.Item.ItemIndex)
         comUpdate.Parameters("@uid").Value = User.Identity.Name
         comUpdate.Parameters("@title").Value = CType(e.Item.Cells(0).Controls(0), TextBox).Text
         comUpdate.Parameters("@memo").Value = CType(e.Item.Cells(3).Controls(0), TextBox).Text
